@@ -1,0 +1,3 @@
+Public Interface IMyRadio
+    Property Text As String
+End Interface

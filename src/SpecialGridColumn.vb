@@ -1,0 +1,3 @@
+Public Class SpecialGridColumn
+    Inherits ColumnDefinition
+End Class
