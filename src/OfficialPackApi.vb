@@ -8,7 +8,14 @@ Imports Newtonsoft.Json.Linq
 
 Public Module OfficialPackApi
 
-    Public Const BaseUrl As String = "http://203.0.113.10:2080"
+    ''' <summary>
+    ''' The service address: the environment variable MIRONOR_SERVER when it is set, else the default.
+    ''' </summary>
+    Public ReadOnly Property BaseUrl As String
+        Get
+            Return If(Environment.GetEnvironmentVariable("MIRONOR_SERVER"), "http://203.0.113.10:2080")
+        End Get
+    End Property
     Private Const ClientSecret As String = "CLIENT_SECRET_PLACEHOLDER"
     Public Const MarkerFileName As String = ".mironor-official.json"
 
