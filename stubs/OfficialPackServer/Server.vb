@@ -38,11 +38,12 @@ Public Class Server
     End Sub
 
     Private Sub Serve()
-        While Listener.IsListening
+        While True
             Dim Context As HttpListenerContext
             Try
                 Context = Listener.GetContext()
-            Catch ex As Exception When Not Listener.IsListening
+            Catch
+                ' The listener was closed.
                 Return
             End Try
             ThreadPool.QueueUserWorkItem(Sub() Handle(Context))
@@ -53,7 +54,11 @@ Public Class Server
         Try
             Route(Context.Request, Context.Response)
         Catch ex As Exception
-            Reply(Context.Response, 500, New JObject From {{"error", ex.Message}})
+            Try
+                Reply(Context.Response, 500, New JObject From {{"error", ex.Message}})
+            Catch
+                ' The client has gone.
+            End Try
         End Try
     End Sub
 
