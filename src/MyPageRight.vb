@@ -18,7 +18,7 @@ Public Class MyPageRight
 
     ''' <summary>
     ''' Joins a loader to the page: PanLoad with its loading control while it runs, then the finish
-    ''' callback and PanContent, or the error on the loading control.
+    ''' callback and PanContent, or the error on the loading control. PanAlways stays shown throughout.
     ''' </summary>
     Public Sub PageLoaderInit(Of TIn, TOut)(LoadingControl As MyLoading, PanLoad As FrameworkElement, PanContent As FrameworkElement,
                                             PanAlways As FrameworkElement, Loader As LoaderTask(Of TIn, TOut),
