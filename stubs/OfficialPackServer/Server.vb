@@ -70,7 +70,7 @@ Public Class Server
             Dim Expires As Long
             If Not Long.TryParse(Query("expires"), Expires) OrElse Expires < DateTimeOffset.UtcNow.ToUnixTimeSeconds() Then
                 Reply(Response, 401, New JObject From {{"error", "node link expired"}})
-            ElseIf FindVersion(Parts(1), Parts(2)) Is Nothing Then
+            ElseIf Not HasVersion(Data.Pack(Parts(1)), Parts(2)) Then
                 Reply(Response, 404, New JObject From {{"error", "not found"}})
             Else
                 Reply(Response, 200, "application/zip", Data.VersionZip(Parts(1), Parts(2)))
@@ -103,7 +103,7 @@ Public Class Server
                 If Pack Is Nothing Then GoTo NotFound
                 Reply(Response, 200, New JObject From {{"data", New JArray(PackData.Versions(Pack).Select(Function(V) VersionJson(Pack, V)))}})
             Case "modpacks/*/versions/*/download"
-                If FindVersion(Parts(3), Parts(5)) Is Nothing Then GoTo NotFound
+                If Not HasVersion(Pack, Parts(5)) Then GoTo NotFound
                 Data.CountDownload(Parts(3))
                 If Pack.Value(Of Boolean?)("node").GetValueOrDefault() Then
                     Dim Expires = DateTimeOffset.UtcNow.ToUnixTimeSeconds() + NodeLinkSeconds
@@ -112,7 +112,7 @@ Public Class Server
                     Reply(Response, 200, "application/zip", Data.VersionZip(Parts(3), Parts(5)))
                 End If
             Case "modpacks/*/update"
-                If Pack Is Nothing OrElse Not PackData.Versions(Pack).Contains(Query("from")) Then GoTo NotFound
+                If Not HasVersion(Pack, Query("from")) Then GoTo NotFound
                 Dim Latest = PackData.Versions(Pack).Last()
                 If Query("from") = Latest Then
                     Reply(Response, 409, New JObject From {{"error", "already latest"}})
@@ -125,7 +125,7 @@ Public Class Server
                     {"patch_sha256", Convert.ToHexStringLower(SHA256.HashData(Patch))},
                     {"patch_size", Patch.Length}})
             Case "modpacks/*/patch"
-                If FindVersion(Parts(3), Query("from")) Is Nothing OrElse FindVersion(Parts(3), Query("to")) Is Nothing Then GoTo NotFound
+                If Not HasVersion(Pack, Query("from")) OrElse Not HasVersion(Pack, Query("to")) Then GoTo NotFound
                 Reply(Response, 200, "application/zip", Data.PatchZip(Parts(3), Query("from"), Query("to")))
             Case "launcher/update"
                 Dim Launcher = Data.Launcher()
@@ -149,11 +149,10 @@ NotFound:
     End Sub
 
     ''' <summary>
-    ''' The version of a pack, or Nothing when either is unknown.
+    ''' Whether the pack is known and has this version.
     ''' </summary>
-    Private Function FindVersion(Slug As String, Version As String) As String
-        Dim Pack = Data.Pack(Slug)
-        Return If(Pack IsNot Nothing AndAlso PackData.Versions(Pack).Contains(Version), Version, Nothing)
+    Private Shared Function HasVersion(Pack As JObject, Version As String) As Boolean
+        Return Pack IsNot Nothing AndAlso PackData.Versions(Pack).Contains(Version)
     End Function
 
     Private Function VersionJson(Pack As JObject, Version As String) As JObject
