@@ -244,6 +244,8 @@ Public Class PageDownloadOfficialPack
         End If
         If MyMsgBox($"发现 {Updates.Count} 个已安装的官方整合包可以更新，是否下载增量补丁并一键更新？",
                     "官方整合包更新", "取消", "一键更新") = 2 Then
+            ' The worker reads this copy, since the UI thread may rescan InstalledPacks meanwhile.
+            Dim InstalledSnapshot As New Dictionary(Of String, OfficialPackApi.InstalledPack)(InstalledPacks, StringComparer.OrdinalIgnoreCase)
             RunInThread(
                 Sub()
                     Dim SuccessCount = 0
@@ -251,7 +253,7 @@ Public Class PageDownloadOfficialPack
                         Try
                             ' UpdatePackCore reports its own failure and rethrows. Here the
                             ' failure is only logged, and the loop moves on to the next pack.
-                            UpdatePackCore(UpdatablePack, InstalledPacks(UpdatablePack.Slug))
+                            UpdatePackCore(UpdatablePack, InstalledSnapshot(UpdatablePack.Slug))
                             SuccessCount += 1
                         Catch ex As Exception
                             ex.ThrowIfCanceled()
@@ -272,7 +274,15 @@ Public Class PageDownloadOfficialPack
     Private Sub UpdatePack(Pack As OfficialPackApi.Entry, Installed As OfficialPackApi.InstalledPack)
         If MyMsgBox($"检测到官方整合包「{Pack.Name}」可更新：{Installed.Version} → {Pack.PackVersion}。{vbCrLf}将下载增量补丁并更新现有实例，是否继续？",
                     "更新官方整合包", "取消", "一键更新") <> 2 Then Return
-        RunInThread(Sub() UpdatePackCore(Pack, Installed))
+        RunInThread(
+            Sub()
+                UpdatePackCore(Pack, Installed)
+                RunInUi(
+                    Sub()
+                        ScanInstalled()
+                        RenderList()
+                    End Sub)
+            End Sub)
     End Sub
 
     Private Sub UpdatePackCore(Pack As OfficialPackApi.Entry, Installed As OfficialPackApi.InstalledPack)
